@@ -103,6 +103,16 @@ Module Main_CreateSOMOutputRaster
                 Console.WriteLine(i & ":" & args(i))
             Next
 
+            ' A missing results folder gives exit code 2 (set by FilesExists), a missing mask grid or
+            ' geospace file exit code 3 with the missing paths in SOM.log; no step runs then.
+            Dim lMissingData As List(Of String) = Nothing
+            If Not FilesExists(mWorkspacePath, mMaskRasterFullFileName, mGeoSpaceTxtFullFileName, lMissingData) Then
+                If System.Environment.ExitCode <> 2 Then
+                    System.Environment.ExitCode = 3
+                    PrintToLogfile(mWorkspacePath, "Some raster files or folders are missing.", lMissingData)
+                End If
+                Exit Sub
+            End If
 
             Try
 

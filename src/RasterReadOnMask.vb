@@ -40,7 +40,7 @@ Public Class RasterReadOnMask
     End Sub
 
     Public Enum ReadNextValueMaskResult
-        OK
+        IsValidData
         IsNodata
         EndOfFile
     End Enum
@@ -63,7 +63,7 @@ Public Class RasterReadOnMask
         Try
             vNextValue = New List(Of Double)
             Dim lMaskValue As Double
-            ' On OK, vNextValue holds one element, the mask value; on IsNodata and EndOfFile it
+            ' On IsValidData, vNextValue holds one element, the mask value; on IsNodata and EndOfFile it
             ' comes back empty.
             Dim lEOF As Boolean = mMaskReader.ReadNextValue(vX, vY, lMaskValue)
             If Not lEOF Then
@@ -75,7 +75,7 @@ Public Class RasterReadOnMask
                     Return ReadNextValueMaskResult.IsNodata
                 Else
                     vNextValue.Add(lMaskValue)
-                    Return ReadNextValueMaskResult.OK
+                    Return ReadNextValueMaskResult.IsValidData
                 End If
             End If
         Catch ex As Exception
@@ -100,7 +100,7 @@ Public Class RasterReadOnMask
                 If lMaskValue = mMaskReader.NoDataValue Then
                     Return ReadNextValueMaskResult.IsNodata
                 Else
-                    Return ReadNextValueMaskResult.OK
+                    Return ReadNextValueMaskResult.IsValidData
                 End If
             End If
         Catch ex As Exception
