@@ -39,7 +39,7 @@ Public Class ProgramRun
     End Function
 
     ''' <summary>
-    ''' Writes a grid of 4 columns whose rows are given, top row first, after any extra header lines.
+    ''' Writes a grid whose rows are given, top row first, with the NODATA_value line given or none.
     ''' </summary>
     Public Sub WriteGrid(ByVal vName As String, ByVal vNoDataLine As String, ByVal ParamArray vRows() As String)
         Directory.CreateDirectory(PathOf(vName))
