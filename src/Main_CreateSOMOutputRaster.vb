@@ -336,12 +336,14 @@ Module Main_CreateSOMOutputRaster
         Finally
             ' Close the result files
 
-            lSOMResultFileReader.Dispose()
-            For i As Integer = 0 To lRasterWriterMIDs.Count - 1
-                lRasterWriterMIDs(i).Dispose()
-            Next
-            lRasterWriterUMatrix.Dispose()
-            lRasterWriterCluster.Dispose()
+            lSOMResultFileReader?.Dispose()
+            If lRasterWriterMIDs IsNot Nothing Then
+                For i As Integer = 0 To lRasterWriterMIDs.Count - 1
+                    lRasterWriterMIDs(i).Dispose()
+                Next
+            End If
+            lRasterWriterUMatrix?.Dispose()
+            lRasterWriterCluster?.Dispose()
 
         End Try
     End Sub
@@ -750,11 +752,11 @@ Module Main_CreateSOMOutputRaster
             ' Close all raster and files
             ComReleaser.ReleaseCOMObject(lRaster)
             'schließt
-            lGeoResultFileReader.Dispose()
-            lGeoSpaceRasterFileReaderNotUsed.Dispose()
-            lGeoResultFileReader2.Dispose()
-            lRasterWriterGeoClusterQError.Dispose()
-            lRasterWriterGeoCluster.Dispose()
+            lGeoResultFileReader?.Dispose()
+            lGeoSpaceRasterFileReaderNotUsed?.Dispose()
+            lGeoResultFileReader2?.Dispose()
+            lRasterWriterGeoClusterQError?.Dispose()
+            lRasterWriterGeoCluster?.Dispose()
 
             lRaster = Nothing
         End Try
@@ -896,12 +898,14 @@ Module Main_CreateSOMOutputRaster
             ' Close all raster and files
             ComReleaser.ReleaseCOMObject(lRaster)
             ComReleaser.ReleaseCOMObject(lGeoSpaceRasterFileReaderNotUsed)
-            lGeoResultFileReader.Dispose()
-            lGeoSpaceRasterFileReaderNotUsed.Dispose()
-            lGeoResultFileReader2.Dispose()
-            For i As Integer = 0 To lListRasterWriterGeoMid.Count - 1
-                lListRasterWriterGeoMid(i).Dispose()
-            Next
+            lGeoResultFileReader?.Dispose()
+            lGeoSpaceRasterFileReaderNotUsed?.Dispose()
+            lGeoResultFileReader2?.Dispose()
+            If lListRasterWriterGeoMid IsNot Nothing Then
+                For i As Integer = 0 To lListRasterWriterGeoMid.Count - 1
+                    lListRasterWriterGeoMid(i).Dispose()
+                Next
+            End If
         End Try
 
 

@@ -135,6 +135,10 @@ Public Class Raster
             ComReleaser.ReleaseCOMObject(lBaseRasterProps)
             ComReleaser.ReleaseCOMObject(lRasterWorkspace2)
             ComReleaser.ReleaseCOMObject(lRasterDataset)
+            ComReleaser.ReleaseCOMObject(lEnvelope)
+            ComReleaser.ReleaseCOMObject(lPoint)
+            ComReleaser.ReleaseCOMObject(lCellSize)
+            ComReleaser.ReleaseCOMObject(lSpatialReference)
             lBaseRaster = Nothing
             lBaseRasterProps = Nothing
             lRasterWorkspace2 = Nothing

@@ -155,6 +155,7 @@ Public Class RasterReader
                 ' A non-numeric cell ends reading just like the end of the data does.
                 Return False
             End If
+            GetCurrentXY(mRasterCursor, mCurrentPixelBlockArrayPositionX, mCurrentPixelBlockArrayPositionY, vX, vY)
 
             '*** modify position pointer
             If mCurrentPixelBlockArrayPositionX < mCurrentPixelBlockArrayWidth - 1 Then

@@ -149,14 +149,15 @@ Public Class RasterWriter
 
 
             ' With a 3 x 2 block, writes go to (0,0), (1,0), (2,0), then (0,1) to (2,1). The sixth
-            ' write saves the block and opens the next one.
-            If mCurrentX < mPixelBlockSizeX - 1 Then
+            ' write saves the block and opens the next one. Edge blocks may be smaller than the
+            ' requested size, so the walk uses the block's own Width and Height.
+            If mCurrentX < mOutputPixelBlock3.Width - 1 Then
                 mCurrentX += 1
             Else
                 mCurrentX = 0
                 ' A block is saved here only when it is completely filled. A partly filled last
                 ' block is written only if the caller calls SavePixelBlock.
-                If mCurrentY < mPixelBlockSizeY - 1 Then
+                If mCurrentY < mOutputPixelBlock3.Height - 1 Then
                     mCurrentY += 1
                 Else
                     'save pixelBlock

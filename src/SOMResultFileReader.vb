@@ -19,7 +19,7 @@ Public Class SOMResultFileReader
     Public Sub New(vFullFileName As String, vFileMode As FileMode)
         mFullFileName = vFullFileName
         Dim mFileMode As FileMode = vFileMode
-        mStreamReader = New StreamReader(File.Open(vFullFileName, mFileMode))
+        mStreamReader = New StreamReader(File.Open(vFullFileName, mFileMode, FileAccess.Read, FileShare.Read))
     End Sub
 #End Region
 
