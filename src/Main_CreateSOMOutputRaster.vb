@@ -55,15 +55,10 @@ Module Main_CreateSOMOutputRaster
     ' Tabellenstrukturnamen
     Private Spalte_som_x As String = "som_x"
     Private Spalte_som_y As String = "som_y"
-    ''' <summary>
-    ''' Spalte_q_error and Spalte_qError must hold the same name: the header check uses the first,
-    ''' and the value lookup uses the second.
-    ''' </summary>
     Private Spalte_q_error As String = "q_error" 'Qunatisierungsfehler Fehler sollte eigentlich q_error heissen (vs0.99)
     Private Spalte_cluster As String = "cluster"
 
     Private Spalte_UMatrix As String = "umatrix"
-    Private Spalte_qError As String = "q_error"
 
     Private m_AOLicenseInitializer As New LicenseInitializer
 
@@ -574,8 +569,8 @@ Module Main_CreateSOMOutputRaster
     End Sub
 
     Private Sub WriteOutputRasterSOMSpace_WriteCluster(ByVal vRasterWriterCluster As RasterWriter,
-                                                       ByVal vClasterValue As Single?)
-        vRasterWriterCluster.WriteNextValue(vClasterValue)
+                                                       ByVal vClusterValue As Single?)
+        vRasterWriterCluster.WriteNextValue(vClusterValue)
     End Sub
 
     Private Sub CreateOutputRaster(ByVal vWorkspace As String, ByVal vFilename As String,
@@ -641,7 +636,7 @@ Module Main_CreateSOMOutputRaster
         Dim lRaster As IRaster = Nothing
 
         'Reader und Writer zum Lesen und Schreiben der Ergebnisdateien.
-        Dim lGeoSpaceRasterFileReaderNotUsed As RasterReadOnMask = Nothing
+        Dim lMaskRasterFileReader As RasterReadOnMask = Nothing
 
         Dim lGeoResultFileReader As SOMResultFileReader = Nothing
         Dim lGeoResultFileReader2 As SOMResultFileReader = Nothing 'Zweiter Reader wird nur für die ZeilenAnzahl zur Ermittlung zur Raster Dimension gebraucht
@@ -673,10 +668,8 @@ Module Main_CreateSOMOutputRaster
             Raster.GetWidthHeight(lRaster, lWidth, lHeight)
 
             ' Die ansonsten in der GeoSpace Datei enthaltenen Zeilennummern nicht lesen
-            Dim lResultRasterRowFirst As Integer = 0
-            Dim lResultRasterRowLast As Integer = lHeight
-            Dim lResultRasterRowStep As Integer = 1
-            Dim lResultRasterColumn As Integer = lWidth
+            Dim lMaskBandNumber As Integer = 0
+            Dim lPixelBlockSizeY As Integer = 1
 
 
             ' Now we can create the output raster for the geo cluster information
@@ -706,13 +699,13 @@ Module Main_CreateSOMOutputRaster
             ' Now move row by row through the mask raster and process row by row of the result_geo_i_j file
 
             ' open a raster reader on the mask raster file to check if a cell value is nodata
-            lGeoSpaceRasterFileReaderNotUsed = New RasterReadOnMask(vMaskRasterFullFileName, lResultRasterRowFirst, lResultRasterColumn, lResultRasterRowStep)
+            lMaskRasterFileReader = New RasterReadOnMask(vMaskRasterFullFileName, lMaskBandNumber, lWidth, lPixelBlockSizeY)
 
             ' Process the result row by row and column by column (only column 0 (holding the som place) is needed from this file
             ' read value from source raster file
             Dim lMaskRasterValue As RasterReadOnMask.ReadNextValueMaskResult
 
-            lMaskRasterValue = lGeoSpaceRasterFileReaderNotUsed.ReadMaskNextValue       ' read the next pixel value from the mask raster file
+            lMaskRasterValue = lMaskRasterFileReader.ReadMaskNextValue       ' read the next pixel value from the mask raster file
 
             While lMaskRasterValue <> RasterReadOnMask.ReadNextValueMaskResult.EndOfFile
 
@@ -729,18 +722,18 @@ Module Main_CreateSOMOutputRaster
                     ' with header field i+1. If header and data had the same columns, every lookup
                     ' would read the column left of the named one.
                     Dim lGeoClusterValue As Single = lGeoSpaceResultFileLine(lHeaderDictionary(Spalte_cluster)) 'Name von Spaltenname D.h. cluster
-                    WriteOutputRasterGeoSpace_WriteCluster(lRasterWriterGeoCluster, lGeoClusterValue)
+                    WriteOutputRasterGeoSpace_WriteValue(lRasterWriterGeoCluster, lGeoClusterValue)
 
-                    Dim lGeoQErrorValue As Single = lGeoSpaceResultFileLine(lHeaderDictionary(Spalte_qError))
-                    WriteOutputRasterGeoSpace_WriteCluster(lRasterWriterGeoClusterQError, lGeoQErrorValue)
+                    Dim lGeoQErrorValue As Single = lGeoSpaceResultFileLine(lHeaderDictionary(Spalte_q_error))
+                    WriteOutputRasterGeoSpace_WriteValue(lRasterWriterGeoClusterQError, lGeoQErrorValue)
 
                 ElseIf lMaskRasterValue = RasterReadOnMask.ReadNextValueMaskResult.IsNodata Then
                     ' Nothing reaches the writer as an empty Single?, and no file line is consumed
                     ' for a masked cell.
-                    WriteOutputRasterGeoSpace_WriteCluster(lRasterWriterGeoCluster, Nothing)
-                    WriteOutputRasterGeoSpace_WriteCluster(lRasterWriterGeoClusterQError, Nothing)
+                    WriteOutputRasterGeoSpace_WriteValue(lRasterWriterGeoCluster, Nothing)
+                    WriteOutputRasterGeoSpace_WriteValue(lRasterWriterGeoClusterQError, Nothing)
                 End If
-                lMaskRasterValue = lGeoSpaceRasterFileReaderNotUsed.ReadMaskNextValue
+                lMaskRasterValue = lMaskRasterFileReader.ReadMaskNextValue
 
             End While
 
@@ -753,7 +746,7 @@ Module Main_CreateSOMOutputRaster
             ComReleaser.ReleaseCOMObject(lRaster)
             'schließt
             lGeoResultFileReader?.Dispose()
-            lGeoSpaceRasterFileReaderNotUsed?.Dispose()
+            lMaskRasterFileReader?.Dispose()
             lGeoResultFileReader2?.Dispose()
             lRasterWriterGeoClusterQError?.Dispose()
             lRasterWriterGeoCluster?.Dispose()
@@ -773,7 +766,7 @@ Module Main_CreateSOMOutputRaster
         ' Temp-Raster für Demensionsabfrage
         Dim lRaster As IRaster = Nothing
         'Reader und Writer zum Lesen und Schreiben der Ergebnisdateien.
-        Dim lGeoSpaceRasterFileReaderNotUsed As RasterReadOnMask = Nothing
+        Dim lMaskRasterFileReader As RasterReadOnMask = Nothing
 
         Dim lGeoResultFileReader As SOMResultFileReader = Nothing
         Dim lGeoResultFileReader2 As SOMResultFileReader = Nothing
@@ -786,7 +779,7 @@ Module Main_CreateSOMOutputRaster
             lGeoResultFileReader = New SOMResultFileReader(vGeoSpaceFullFileName, lFileMode)
             ' Get from the header the column numbers of the rasterName, som_x, som_y and cluster column
             ' Start with the header
-            Dim lHeaderDictionaryAll As Dictionary(Of String, Integer) = WriteOutputRasterGeoSpace_ReadHeaderBMU(lGeoResultFileReader, vNumberMID)
+            Dim lHeaderDictionaryMIDs As Dictionary(Of String, Integer) = WriteOutputRasterGeoSpace_ReadHeaderBMU(lGeoResultFileReader, vNumberMID)
             lGeoResultFileReader.Dispose()
 
             ' As a first step we need the dimensions of the raster to be created.
@@ -803,20 +796,16 @@ Module Main_CreateSOMOutputRaster
             ' Now we can create the output raster for the geo cluster information
             ' das Blocking wäre somit vorgegeben.
 
-            Dim lResultRasterRowFirst As Integer = 0
-            ' Short-name (auch für die Rasterdatei)
-            Dim lResultRasterRowLast As Integer = lHeight
-            Dim lResultRasterRowStep As Integer = 1
+            Dim lMaskBandNumber As Integer = 0
+            Dim lPixelBlockSizeY As Integer = 1
 
-            Dim lResultRasterColumn As Integer = lWidth
-
-            lGeoSpaceRasterFileReaderNotUsed = New RasterReadOnMask(vMaskRasterFullFileName, lResultRasterRowFirst, lResultRasterColumn, lResultRasterRowStep)
+            lMaskRasterFileReader = New RasterReadOnMask(vMaskRasterFullFileName, lMaskBandNumber, lWidth, lPixelBlockSizeY)
 
             ' Die Rasters für die 1 Geo-MIDs  "b_" & "MID"  
             ' = je eine Raster-Datei
             Dim lListMIDs As New List(Of String)
             ' Now we can create the output rasters for the som_geo geo_mid information
-            For Each kvp As KeyValuePair(Of String, Integer) In lHeaderDictionaryAll
+            For Each kvp As KeyValuePair(Of String, Integer) In lHeaderDictionaryMIDs
                 ' Each key must start with a two-character prefix, which is cut off here. The
                 ' value lookup rebuilds the key as "b_" plus the rest, so any other prefix fails
                 ' there with a missing key. Names shorter than two characters throw.
@@ -857,7 +846,7 @@ Module Main_CreateSOMOutputRaster
             ' Process the result row by row and column by column (only column 0 (holding the som place) is needed from this file
             ' read value from source raster file
             Dim lMaskRasterValue As RasterReadOnMask.ReadNextValueMaskResult
-            lMaskRasterValue = lGeoSpaceRasterFileReaderNotUsed.ReadMaskNextValue       ' read the next pixel value from the mask raster file
+            lMaskRasterValue = lMaskRasterFileReader.ReadMaskNextValue       ' read the next pixel value from the mask raster file
             Dim lGeoResultFileLine() As String = Nothing 'Datensatz Modelrastertreiber pro Element schreiben.
             While lMaskRasterValue <> RasterReadOnMask.ReadNextValueMaskResult.EndOfFile
 
@@ -874,16 +863,16 @@ Module Main_CreateSOMOutputRaster
                             lGeoResultFileLine = WriteOutputRasterGeoSpace_ReadSOMFileRow(lGeoResultFileReader2)
                         End If
 
-                        Dim lGeoClusterValue As Single = lGeoResultFileLine(lHeaderDictionaryAll("b_" & lListMIDs(i)))
-                        WriteOutputRasterGeoSpace_WriteCluster(lListRasterWriterGeoMid(i), lGeoClusterValue)
+                        Dim lGeoMIDValue As Single = lGeoResultFileLine(lHeaderDictionaryMIDs("b_" & lListMIDs(i)))
+                        WriteOutputRasterGeoSpace_WriteValue(lListRasterWriterGeoMid(i), lGeoMIDValue)
 
                     ElseIf lMaskRasterValue = RasterReadOnMask.ReadNextValueMaskResult.IsNodata Then
 
-                        WriteOutputRasterGeoSpace_WriteCluster(lListRasterWriterGeoMid(i), Nothing)
+                        WriteOutputRasterGeoSpace_WriteValue(lListRasterWriterGeoMid(i), Nothing)
                     End If
                 Next
 
-                lMaskRasterValue = lGeoSpaceRasterFileReaderNotUsed.ReadMaskNextValue
+                lMaskRasterValue = lMaskRasterFileReader.ReadMaskNextValue
                 ' Clearing the line makes the next valid cell read the next file line. Without it
                 ' every cell would reuse the first line.
                 lGeoResultFileLine = Nothing
@@ -897,9 +886,9 @@ Module Main_CreateSOMOutputRaster
         Finally
             ' Close all raster and files
             ComReleaser.ReleaseCOMObject(lRaster)
-            ComReleaser.ReleaseCOMObject(lGeoSpaceRasterFileReaderNotUsed)
+            ComReleaser.ReleaseCOMObject(lMaskRasterFileReader)
             lGeoResultFileReader?.Dispose()
-            lGeoSpaceRasterFileReaderNotUsed?.Dispose()
+            lMaskRasterFileReader?.Dispose()
             lGeoResultFileReader2?.Dispose()
             If lListRasterWriterGeoMid IsNot Nothing Then
                 For i As Integer = 0 To lListRasterWriterGeoMid.Count - 1
@@ -1011,7 +1000,7 @@ Module Main_CreateSOMOutputRaster
 
     End Sub
 
-#Region "DROMEDAR només"
+#Region "Geo cluster and q_error rasters"
     Private Sub WriteOutputRasterGeoSpace_CreateOutputRaster(ByVal vMaskRasterFullFileName As String, ByVal vWorkspacePath As String)
 
         ' Create the raster.
@@ -1044,14 +1033,14 @@ Module Main_CreateSOMOutputRaster
     End Function
 
     ''' <summary>
-    ''' This takes a Single? so that Nothing can mark a nodata cell; the same helper also writes
-    ''' q_error and MID values.
+    ''' Writes a cluster, q_error or MID value; it takes a Single? so that Nothing can mark a
+    ''' nodata cell.
     ''' </summary>
-    Private Sub WriteOutputRasterGeoSpace_WriteCluster(ByVal vRasterWriterGeoCluster As RasterWriter,
-                                                        ByVal vGeoClusterValue As Single?)
+    Private Sub WriteOutputRasterGeoSpace_WriteValue(ByVal vRasterWriter As RasterWriter,
+                                                      ByVal vValue As Single?)
 
 
-        vRasterWriterGeoCluster.WriteNextValue(vGeoClusterValue)
+        vRasterWriter.WriteNextValue(vValue)
     End Sub
 
 
