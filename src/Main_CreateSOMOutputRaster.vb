@@ -245,8 +245,7 @@ Module Main_CreateSOMOutputRaster
         Try
 
             ' Open the som_x|som_y result file (GIP: out_som_space)
-            Dim lFileMode As FileMode = FileMode.Open
-            lSOMResultFileReader = New SOMResultFileReader(vSOMSpaceFileFullFileName, lFileMode)
+            lSOMResultFileReader = New SOMResultFileReader(vSOMSpaceFileFullFileName, FileMode.Open)
             ' Start with the header
             ' Read header
             ' som_x|som_y|MID_1|MID_2|...|MID_N|umatrix|cluster
@@ -260,7 +259,7 @@ Module Main_CreateSOMOutputRaster
             ' For example, 7 fields give positions 2 to 4, three MIDs; 4 fields give none.
             For i As Integer = 2 To lHeader.Count - 3 'Keine Nummer als columnName
                 'ListMIDS
-                Dim lMID As String = CStr(lHeader(i)).Remove(0, 2)
+                Dim lMID As String = lHeader(i).Remove(0, 2)
                 lListMIDs.Add(lMID)
             Next i
 
@@ -293,11 +292,8 @@ Module Main_CreateSOMOutputRaster
             lRasterWriterCluster = New RasterWriter(lOutputFullFileName, 1, RasterReader.BlockSizeType.OneRowAllPixels)
 
 
-            ' Figure out the file length
-            Dim lNumberOfRows As Long = System.IO.File.ReadAllLines(vSOMSpaceFileFullFileName).Length
             'Für MID er DAtatableZelle schreiben
-            Dim dtSomSpaceResult As New DataTable
-            dtSomSpaceResult = WriteSomspaceDatatable(vSOMSpaceFileFullFileName, lListMIDs)
+            Dim dtSomSpaceResult As DataTable = WriteSomspaceDatatable(vSOMSpaceFileFullFileName, lListMIDs)
 
 
             ' Each table row writes one value to every writer in sequence, so the row count should
@@ -312,9 +308,7 @@ Module Main_CreateSOMOutputRaster
                 lRasterWriterCluster.WriteNextValue(lClusterValues)
 
                 For j As Integer = 0 To lListMIDs.Count - 1
-                    Dim lFeatureVectorValue As Single
-                    Dim lMIDName As String = lListMIDs(j)
-                    lFeatureVectorValue = dtSomSpaceResult.Rows(i).Item(lMIDName)
+                    Dim lFeatureVectorValue As Single = dtSomSpaceResult.Rows(i).Item(lListMIDs(j))
                     lRasterWriterMIDs(j).WriteNextValue(lFeatureVectorValue)
                 Next
 
@@ -453,7 +447,7 @@ Module Main_CreateSOMOutputRaster
             ' Start with the header
             ' Read header
             ' som_x|som_y|MID_1|MID_2|...|MID_N|umatrix|cluster
-            Dim lHeader() As String = lSOMResultFileReader.ReadNextValue
+            lSOMResultFileReader.ReadNextValue()
 
             'Beginn Datenschleife
             While l <= lNumberOfRows - 1
@@ -462,10 +456,8 @@ Module Main_CreateSOMOutputRaster
                 ' follow the dropped first field. This is the same one-field shift between header
                 ' and data as in the geospace file.
                 Dim lSOM() As String = lSOMResultFileReader.ReadNextValue
-                Dim lRow As DataRow = Nothing
                 ' Das Anlegen einer neuen Datenzeile liefert die Struktur des Datatable zurück
-
-                lRow = vDatatable.NewRow
+                Dim lRow As DataRow = vDatatable.NewRow
 
                 'vs1.11 Inhaltliche und fachliche Anpassung , Cast Insert instead of Input and more unique exceptions
 
@@ -694,7 +686,7 @@ Module Main_CreateSOMOutputRaster
 
 
             ' Skip the header so we are ready to read line by line
-            Dim lGeoHeader() As String = WriteOutputRasterGeoSpace_ReadSOMFileRow(lGeoResultFileReader2)
+            WriteOutputRasterGeoSpace_ReadSOMFileRow(lGeoResultFileReader2)
 
             ' Now move row by row through the mask raster and process row by row of the result_geo_i_j file
 
@@ -823,7 +815,7 @@ Module Main_CreateSOMOutputRaster
                     End If
                     Raster.CreateRasterFromBaseRaster(vMaskRasterFullFileName, Path.Combine(vWorkspacePath, lMidSplitt(0)), lMidSplitt(lMidSplitt.Count - 1), "grid")
                 Else
-                    Raster.CreateRasterFromBaseRaster(vMaskRasterFullFileName, Path.Combine(vWorkspacePath), lMid, "grid")
+                    Raster.CreateRasterFromBaseRaster(vMaskRasterFullFileName, vWorkspacePath, lMid, "grid")
                 End If
             Next
             lListRasterWriterGeoMid = New List(Of RasterWriter)
@@ -839,7 +831,7 @@ Module Main_CreateSOMOutputRaster
             ' Create the two readers
             lGeoResultFileReader2 = New SOMResultFileReader(vGeoSpaceFullFileName, lFileMode)
             ' Skip the header so we are ready to read line by line
-            Dim lGeoHeader() As String = WriteOutputRasterGeoSpace_ReadSOMFileRow(lGeoResultFileReader2)
+            WriteOutputRasterGeoSpace_ReadSOMFileRow(lGeoResultFileReader2)
 
             ' Now move row by row through the mask raster and process row by row of the result_geo_i_j file
 
