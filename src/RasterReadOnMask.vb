@@ -65,8 +65,8 @@ Public Class RasterReadOnMask
             Dim lMaskValue As Double
             ' On IsValidData, vNextValue holds one element, the mask value; on IsNodata and EndOfFile it
             ' comes back empty.
-            Dim lEOF As Boolean = mMaskReader.ReadNextValue(vX, vY, lMaskValue)
-            If Not lEOF Then
+            Dim lHasValue As Boolean = mMaskReader.ReadNextValue(vX, vY, lMaskValue)
+            If Not lHasValue Then
                 Return ReadNextValueMaskResult.EndOfFile
             Else
                 ' A band without a no-data value compares against 0.0 here, so mask cells equal to
@@ -93,8 +93,8 @@ Public Class RasterReadOnMask
         Try
 
             Dim lMaskValue As Double
-            Dim lEOF As Boolean = mMaskReader.ReadNextValue(lMaskValue)
-            If Not lEOF Then
+            Dim lHasValue As Boolean = mMaskReader.ReadNextValue(lMaskValue)
+            If Not lHasValue Then
                 Return ReadNextValueMaskResult.EndOfFile
             Else
                 If lMaskValue = mMaskReader.NoDataValue Then
@@ -116,8 +116,7 @@ Public Class RasterReadOnMask
         Dim lX As Integer
         Dim lY As Integer
         Dim lValue As Double
-        Dim lEOF As Boolean
-        lEOF = vRasterReader.ReadNextValue(lX, lY, lValue)
+        vRasterReader.ReadNextValue(lX, lY, lValue)
         vNextValue.Add(lValue)
 
     End Sub

@@ -145,10 +145,9 @@ Public Class RasterReader
             End If
 
             '*** read next value
-            Dim lValue As Object = Nothing
             ' The band array is indexed (column, row). A 4 x 2 block is read as (0,0), (1,0),
             ' (2,0), (3,0), (0,1), and so on.
-            lValue = mCurrentPixelBlockArray.GetValue(mCurrentPixelBlockArrayPositionX, mCurrentPixelBlockArrayPositionY)
+            Dim lValue As Object = mCurrentPixelBlockArray.GetValue(mCurrentPixelBlockArrayPositionX, mCurrentPixelBlockArrayPositionY)
             If IsNumeric(lValue) Then
                 vNextValue = lValue
             Else
@@ -193,8 +192,7 @@ Public Class RasterReader
 
 
             '*** read next value
-            Dim lValue As Object = Nothing
-            lValue = mCurrentPixelBlockArray.GetValue(mCurrentPixelBlockArrayPositionX, mCurrentPixelBlockArrayPositionY)
+            Dim lValue As Object = mCurrentPixelBlockArray.GetValue(mCurrentPixelBlockArrayPositionX, mCurrentPixelBlockArrayPositionY)
             If IsNumeric(lValue) Then
                 vNextValue = lValue
             Else

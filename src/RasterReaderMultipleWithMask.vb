@@ -86,14 +86,14 @@ Public Class RasterReaderMultipleWithMask
 
         vNextValue = New List(Of Double)
         Dim lMaskValue As Double
-        Dim lEOF As Boolean = mMaskReader.ReadNextValue(vX, vY, lMaskValue)
+        Dim lHasValue As Boolean = mMaskReader.ReadNextValue(vX, vY, lMaskValue)
         Dim lValueList As New List(Of Double)
         ' Every data reader advances on each call, even for no-data cells and at the end of the
         ' mask, so all readers stay in step with the mask.
         For i = 0 To mRasterReader.Count - 1
             GetNextValueRaster(mRasterReader(i), lValueList)
         Next
-        If Not lEOF Then
+        If Not lHasValue Then
             Return ReadNextValueResult.EndOfFile
         Else
             ' This is an exact comparison with the mask's no-data value. On IsNodata and
@@ -117,8 +117,7 @@ Public Class RasterReaderMultipleWithMask
         Dim lX As Integer
         Dim lY As Integer
         Dim lValue As Double
-        Dim lEOF As Boolean
-        lEOF = vRasterReader.ReadNextValue(lX, lY, lValue)
+        vRasterReader.ReadNextValue(lX, lY, lValue)
         vNextValue.Add(lValue)
 
     End Sub

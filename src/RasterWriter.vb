@@ -35,22 +35,20 @@ Public Class RasterWriter
 #Region "Constructor"
     Public Sub New(vRasterFullFilepath As String, vBandNumber As Integer, vBlockSizeType As BlockSizeType)
         mRaster = Raster.OpenRaster(vRasterFullFilepath)
-        Dim mBlockSizeX As Integer
-        Dim mBlockSizeY As Integer
+        Dim tmpBlockSizeX As Integer
+        Dim tmpBlockSizeY As Integer
         Select Case vBlockSizeType
             Case BlockSizeType.Default
-                mBlockSizeX = 1024
-                mBlockSizeY = 1024
+                tmpBlockSizeX = 1024
+                tmpBlockSizeY = 1024
             ' A block spans a whole raster row, so each saved block is exactly one row.
             Case BlockSizeType.OneRowAllPixels 'SOM work this way!
-                Dim tmpWith As Integer
                 Dim tmpHeight As Integer
-                GetWidthHeight(mRaster, tmpWith, tmpHeight)
-                mBlockSizeX = tmpWith
-                mBlockSizeY = 1
+                GetWidthHeight(mRaster, tmpBlockSizeX, tmpHeight)
+                tmpBlockSizeY = 1
             Case Else
         End Select
-        MyNew(vBandNumber, mBlockSizeX, mBlockSizeY)
+        MyNew(vBandNumber, tmpBlockSizeX, tmpBlockSizeY)
     End Sub
 
     Public Sub New(vRasterFullpath As String, vBandNumber As Integer, vPixelBlockSizeX As Integer, vPixelBlockSizeY As Integer)
@@ -76,8 +74,7 @@ Public Class RasterWriter
         mCurrentX = 0
         mCurrentY = 0
 
-        Dim newPnt As IPnt = Nothing
-        newPnt = New ESRI.ArcGIS.Geodatabase.Pnt
+        Dim newPnt As IPnt = New ESRI.ArcGIS.Geodatabase.Pnt
         newPnt.X = mPixelBlockSizeX
         newPnt.Y = mPixelBlockSizeY
 
@@ -248,9 +245,7 @@ Public Class RasterWriter
                     ' NoDataValue holds one entry per band, so vRasterBand is a zero-based index.
                     ' Returns Nothing when there is no such array.
                     If TypeOf tmpNoDataValue Is Array Then
-                        Dim tmpArray = CType(tmpNoDataValue, Array)
-                        Dim tmpValue = tmpArray.GetValue(vRasterBand)
-                        Return tmpValue
+                        Return CType(tmpNoDataValue, Array).GetValue(vRasterBand)
                     Else
                         Return Nothing
                     End If

@@ -18,8 +18,7 @@ Public Class SOMResultFileReader
 #Region "Constructor"
     Public Sub New(vFullFileName As String, vFileMode As FileMode)
         mFullFileName = vFullFileName
-        Dim mFileMode As FileMode = vFileMode
-        mStreamReader = New StreamReader(File.Open(vFullFileName, mFileMode, FileAccess.Read, FileShare.Read))
+        mStreamReader = New StreamReader(File.Open(vFullFileName, vFileMode, FileAccess.Read, FileShare.Read))
     End Sub
 #End Region
 
@@ -54,7 +53,7 @@ Public Class SOMResultFileReader
         ' last line.
         Dim NextLine As String = mStreamReader.ReadLine
         ' Splits on single spaces only, so two spaces in a row give an empty string between them.
-        Dim RowValues() As String = NextLine.Split(CType(Space(1), Char()))
+        Dim RowValues() As String = NextLine.Split(" "c)
         Return RowValues
     End Function
 
