@@ -169,29 +169,29 @@ Module Main_CreateSOMOutputRaster
         'TESTING
         '---------------------------------------------------------------------------------------------------------------------------
         Try
-            Dim mFullFileNameMaskRaster As String
+            Dim lFullFileNameMaskRaster As String
 
-            Dim mWorkspace As String = "d:\3_Austausch\SeltaNor\SOM\Test1"
-            Dim mWorkspacePathGeoSpace As String = Path.Combine(mWorkspace, "GeoSpace")
-            Dim mWorkspaceSOMSpace As String = Path.Combine(mWorkspace, "SOMSpace")
+            Dim lWorkspace As String = "d:\3_Austausch\SeltaNor\SOM\Test1"
+            Dim lWorkspacePathGeoSpace As String = Path.Combine(lWorkspace, "GeoSpace")
+            Dim lWorkspaceSOMSpace As String = Path.Combine(lWorkspace, "SOMSpace")
 
-            Dim mFullFileNameGeoSpaceTxt As String = "d:\3_Austausch\SeltaNor\SOM\Test1\geospace.txt"
-            Dim mFullFileNameGeoClusterMap As String
-            Dim mFullFileNameSOMSpaceTxt As String = "d:\3_Austausch\SeltaNor\SOM\Test1\somspace.txt"
-            mFullFileNameMaskRaster = "d:\3_Austausch\SeltaNor\SOM\Test1\Temp\mask"
-            Dim mFullFileNameSOMClusterMap As String = Path.Combine(mWorkspacePathGeoSpace, "som_cluster")
-            mFullFileNameGeoClusterMap = Path.Combine(mWorkspacePathGeoSpace, "geo_cluster")
+            Dim lFullFileNameGeoSpaceTxt As String = "d:\3_Austausch\SeltaNor\SOM\Test1\geospace.txt"
+            Dim lFullFileNameGeoClusterMap As String
+            Dim lFullFileNameSOMSpaceTxt As String = "d:\3_Austausch\SeltaNor\SOM\Test1\somspace.txt"
+            lFullFileNameMaskRaster = "d:\3_Austausch\SeltaNor\SOM\Test1\Temp\mask"
+            Dim lFullFileNameSOMClusterMap As String = Path.Combine(lWorkspacePathGeoSpace, "som_cluster")
+            lFullFileNameGeoClusterMap = Path.Combine(lWorkspacePathGeoSpace, "geo_cluster")
             ReDim args(10)
-            args(0) = mWorkspace
-            args(1) = mWorkspacePathGeoSpace
-            args(2) = mWorkspaceSOMSpace
+            args(0) = lWorkspace
+            args(1) = lWorkspacePathGeoSpace
+            args(2) = lWorkspaceSOMSpace
 
-            args(3) = mFullFileNameMaskRaster
-            args(4) = mFullFileNameGeoSpaceTxt
-            args(5) = mFullFileNameGeoClusterMap
+            args(3) = lFullFileNameMaskRaster
+            args(4) = lFullFileNameGeoSpaceTxt
+            args(5) = lFullFileNameGeoClusterMap
 
-            args(6) = mFullFileNameSOMSpaceTxt
-            args(7) = mFullFileNameSOMClusterMap
+            args(6) = lFullFileNameSOMSpaceTxt
+            args(7) = lFullFileNameSOMClusterMap
 
             args(8) = 15 'mSOMDim_X
             args(9) = 15 'mSOMDim_Y
@@ -200,8 +200,8 @@ Module Main_CreateSOMOutputRaster
 
             Try
 
-                Directory.CreateDirectory(mWorkspacePathGeoSpace)
-                Directory.CreateDirectory(mWorkspaceSOMSpace)
+                Directory.CreateDirectory(lWorkspacePathGeoSpace)
+                Directory.CreateDirectory(lWorkspaceSOMSpace)
 
 
             Catch ex As Exception

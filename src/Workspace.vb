@@ -87,7 +87,7 @@ Public Class Workspace
         Dim enumDatasetName As ESRI.ArcGIS.Geodatabase.IEnumDatasetName = Nothing
         Dim datasetName As ESRI.ArcGIS.Geodatabase.IDatasetName = Nothing
 
-        Dim mDatasetType As ESRI.ArcGIS.Geodatabase.esriDatasetType = Nothing
+        Dim datasetType As ESRI.ArcGIS.Geodatabase.esriDatasetType = Nothing
         Try
             If Not System.IO.Directory.Exists(vWorkspaceFullPath) Then
                 Return False
@@ -104,13 +104,13 @@ Public Class Workspace
 
             datasetName = enumDatasetName.Next()
             Do Until datasetName Is Nothing
-                mDatasetType = datasetName.Type
-                If mDatasetType = ESRI.ArcGIS.Geodatabase.esriDatasetType.esriDTRasterDataset Then
+                datasetType = datasetName.Type
+                If datasetType = ESRI.ArcGIS.Geodatabase.esriDatasetType.esriDTRasterDataset Then
                     If datasetName.Name.ToLower = vRasterName.ToLower Then
                         Return True
                     End If
                 End If
-                ComReleaser.ReleaseCOMObject(mDatasetType)
+                ComReleaser.ReleaseCOMObject(datasetType)
                 ComReleaser.ReleaseCOMObject(datasetName)
                 datasetName = enumDatasetName.Next()
             Loop
@@ -120,12 +120,12 @@ Public Class Workspace
             Logfile.toFile("Error in RasterExists: WorkspaceName: " & vWorkspaceFullPath & " RasterName: " & vRasterName & " ErrorMessage", ex)
             Throw ex
         Finally
-            ComReleaser.ReleaseCOMObject(mDatasetType)
+            ComReleaser.ReleaseCOMObject(datasetType)
             ComReleaser.ReleaseCOMObject(datasetName)
             ComReleaser.ReleaseCOMObject(enumDatasetName)
             ComReleaser.ReleaseCOMObject(openedWorkspace)
             ComReleaser.ReleaseCOMObject(workspaceFactory)
-            mDatasetType = Nothing
+            datasetType = Nothing
             datasetName = Nothing
             enumDatasetName = Nothing
             openedWorkspace = Nothing
@@ -137,7 +137,7 @@ Public Class Workspace
     Public Shared Function CheckWorkspaceName(vWorkspaceName As String) As CheckWorkspaceNameResult
 
         ' Starts as OK, the first member of the enum with value 0.
-        Dim mCheckWorkspaceNameResult As CheckWorkspaceNameResult
+        Dim tmpCheckResult As CheckWorkspaceNameResult
         Try
             ' vWorkspaceName must not be Nothing. The checks run in order, so a leading digit is
             ' reported even when spaces or special characters follow.
@@ -150,7 +150,7 @@ Public Class Workspace
             End If
 
             If vWorkspaceName.Contains(" ") Then
-                mCheckWorkspaceNameResult = CheckWorkspaceNameResult.ContainsSpaces
+                tmpCheckResult = CheckWorkspaceNameResult.ContainsSpaces
             End If
 
             Dim ValidChars = New List(Of Char)
@@ -190,7 +190,7 @@ Public Class Workspace
                 ' "my map" gives ContainsSpaces, "my-map" gives ContainsSpecialCharacters, and "my
                 ' map!" gives ContainsSpacesAndSpecialCharacters.
                 If Not (Char.IsNumber(tmpChar) Or ValidChars.Contains(tmpChar) Or tmpChar = " "c) Then
-                    If mCheckWorkspaceNameResult = CheckWorkspaceNameResult.ContainsSpaces Then
+                    If tmpCheckResult = CheckWorkspaceNameResult.ContainsSpaces Then
                         Return CheckWorkspaceNameResult.ContainsSpacesAndSpecialCharacters
                     Else
                         Return CheckWorkspaceNameResult.ContainsSpecialCharacters
@@ -199,7 +199,7 @@ Public Class Workspace
                 End If
             Next
 
-            If mCheckWorkspaceNameResult = CheckWorkspaceNameResult.ContainsSpaces Then Return mCheckWorkspaceNameResult
+            If tmpCheckResult = CheckWorkspaceNameResult.ContainsSpaces Then Return tmpCheckResult
             Return CheckWorkspaceNameResult.OK
 
         Catch ex As Exception
